@@ -99,8 +99,8 @@ Partial Public Class AspxMigradorFicheros
     Public ReadOnly Property ListaDestinos() As Generic.Dictionary(Of String, String)
         Get
             Dim listaRepositorios As New Generic.Dictionary(Of String, String)(2)
-            listaRepositorios.Add("plan2009", "Plan Clasico (revertir)")
-            listaRepositorios.Add("plan2017", "Plan Corregido 2017")
+            listaRepositorios.Add("livelink", "Livelink")
+            listaRepositorios.Add("dir2", "Directorio V2")
             Return listaRepositorios
         End Get
     End Property
@@ -108,8 +108,9 @@ Partial Public Class AspxMigradorFicheros
     Public ReadOnly Property ListaOrigenes() As Generic.Dictionary(Of String, String)
         Get
             Dim listaRepositorios As New Generic.Dictionary(Of String, String)(2)
-            listaRepositorios.Add("plan2009", "Plan Clasico")
-            listaRepositorios.Add("plan2017", "Plan Corregido 2017")
+            listaRepositorios.Add("bd", "Base de datos")
+            listaRepositorios.Add("dir1", "Directorio V1")
+            listaRepositorios.Add("dir2", "Directorio V2")
             Return listaRepositorios
         End Get
     End Property
