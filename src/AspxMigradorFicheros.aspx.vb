@@ -406,7 +406,7 @@ Partial Public Class AspxMigradorFicheros
         consulta.Append(vbTab)
         consulta.AppendLine("'ARCHIVO' TABLA,")
         consulta.Append(vbTab)
-        consulta.AppendLine("'DATOS' CAMPO,")
+        consulta.AppendLine("'' CAMPO,")
         consulta.Append(vbTab)
         consulta.AppendLine("'ID' CAMPOID,")
         consulta.Append(vbTab)
