@@ -8,11 +8,12 @@ raiz=$(cd "$(dirname "$0")" && pwd)
 datos="$raiz/datos"
 mkdir -p "$datos"
 cd "$datos"
-for pid in livelink.pid fastcgi.pid; do
-    [ -f $pid ] && kill "$(cat $pid)" 2>/dev/null || true
-    rm -f $pid
+for fichero in nginx.pid fastcgi.pid livelink.pid; do
+    pid=$(cat $fichero 2>/dev/null) || continue
+    kill "$pid" 2>/dev/null || true
+    while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
+    rm -f $fichero
 done
-[ -f nginx.pid ] && nginx -p "$datos" -c "$datos/nginx.conf" -s stop 2>/dev/null || true
 [ "${1:-}" = stop ] && exit 0
 
 dotnet build "$raiz/src/App.vbproj" -nologo -v q

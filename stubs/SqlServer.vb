@@ -70,6 +70,11 @@ Namespace Sustitutos
             Return New ComandoSqlServer(Me)
         End Function
 
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then Interna.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+
         Public Overrides Function GetSchema(ByVal collectionName As String, ByVal restrictionValues() As String) As DataTable
             Return Interna.GetSchema(collectionName, restrictionValues)
         End Function

@@ -10,14 +10,13 @@ Namespace _Apunte
         Const MARCA_V2 As String = "FICHERO_V2"
 
         Protected _com As _Comunes.cComunArea
-        Protected _tabla, _campoDatos, _clausulaWhere, _campoId, _id, _nombreFichero As String
+        Protected _tabla, _campoDatos, _clausulaWhere, _id, _nombreFichero As String
 
         Public Sub New(ByVal com As _Comunes.cComunArea, ByVal tabla As String, ByVal campoDatos As String, ByVal clausulaWhere As String, ByVal campoId As String, ByVal id As String, ByVal nombreFichero As String)
             _com = com
             _tabla = tabla
             _campoDatos = campoDatos
             _clausulaWhere = clausulaWhere
-            _campoId = campoId
             _id = id
             _nombreFichero = nombreFichero
         End Sub
