@@ -685,9 +685,9 @@ Partial Public Class AspxMigradorFicheros
                 ' A failed read with no bytes is reported as empty content. Any other failed read
                 ' gets a generic message.
                 If binario.Length = 0 Then
-                    MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> {1}.", i + 1, "No se puede migrar el fichero porque no tiene contenido binario."), LogTipoEntrada.Error)
+                    MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> {1}.", i + 1, "No se puede migrar el fichero porque no tiene contenido binario"), LogTipoEntrada.Error)
                 Else
-                    MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> {1}.", i + 1, "No se puede migrar el fichero (motivo no especificado)."), LogTipoEntrada.Error)
+                    MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> {1}.", i + 1, "No se puede migrar el fichero (motivo no especificado)"), LogTipoEntrada.Error)
                 End If
             End If
         Next

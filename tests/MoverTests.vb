@@ -18,7 +18,7 @@ Public Class MoverTests
         Assert.Equal("a.txt b.pdf c.txt", String.Join(" ", pagina.Nombres("gvDestino")))
         Assert.Equal("d.txt e.txt", String.Join(" ", pagina.Nombres("gvOrigen")))
         pagina.Migrar(2, 1)
-        Assert.Contains("<strong>Pos. 2:</strong> No se puede migrar el fichero porque no tiene contenido binario.", pagina.Html)
+        Assert.Contains("<strong>Pos. 2:</strong> No se puede migrar el fichero porque no tiene contenido binario.</span>", pagina.Html)
     End Sub
 
     <Fact>
