@@ -699,8 +699,8 @@ Partial Public Class AspxMigradorFicheros
         rutaAbsoluta = _com.GetOpcionValue("CONFIG_FILE_STORAGE_RUTA")
         ' Ensures a single trailing backslash so file names can be appended directly. "D:\almacen"
         ' and "D:\almacen\\" both become "D:\almacen\".
-        rutaOrigen = rutaAbsoluta.TrimEnd("\"c) & "\"
-        If String.IsNullOrEmpty(rutaOrigen) Then
+        rutaOrigen = If(rutaAbsoluta, String.Empty).TrimEnd("\"c) & "\"
+        If String.IsNullOrEmpty(rutaAbsoluta) Then
             Throw New Exception("PLAN no tiene configurada la ruta donde estarían los ficheros del origen (clave ""CONFIG_FILE_STORAGE_RUTA"").")
         Else
             ' Only a drive-letter or UNC absolute path is accepted, e.g. "D:\almacen\" or
@@ -758,8 +758,8 @@ Partial Public Class AspxMigradorFicheros
         Dim accesoDestino As cDatoProcesoArchivo_FileHandle_DORNETECLivelink
         rutaAbsoluta = _com.GetOpcionValue("CONFIG_FILE_STORAGE_RUTA")
         ' Adds a single trailing backslash, as in MigrarDesdeDir1.
-        rutaBase = rutaAbsoluta.TrimEnd("\"c) & "\"
-        If String.IsNullOrEmpty(rutaBase) Then
+        rutaBase = If(rutaAbsoluta, String.Empty).TrimEnd("\"c) & "\"
+        If String.IsNullOrEmpty(rutaAbsoluta) Then
             Throw New Exception("PLAN no tiene configurada la ruta base donde estarían los ficheros del origen (clave ""CONFIG_FILE_STORAGE_RUTA"").")
         Else
             For i As Int32 = posInicial - 1 To posInicial + numAMover - 2
@@ -896,8 +896,8 @@ Partial Public Class AspxMigradorFicheros
             If Int32.TryParse(txtNumAMover.Text, numAMover) AndAlso numAMover > 0 Then
                 If Int32.TryParse(txtPosInicial.Text, posInicial) Then
                     ' Positions are 1-based, matching the Posición column. Anything below 1 is
-                    ' raised to 1 and written back to the box. numAMover has no upper limit, so
-                    ' posInicial + numAMover - 1 must not exceed the loaded row count.
+                    ' raised to 1 and written back to the box. numAMover is cut below to the
+                    ' rows loaded from posInicial on.
                     If posInicial < 1 Then
                         posInicial = 1
                         txtPosInicial.Text = "1"
@@ -908,6 +908,10 @@ Partial Public Class AspxMigradorFicheros
                     ' same number can point at a different row.
                     _cadena = IntentarCargarFicheros(timeout)
                     If String.IsNullOrEmpty(_cadena) Then
+                        ' With no rows loaded FicherosOrigen stays Nothing. A start past the last
+                        ' row leaves nothing to move.
+                        numAMover = Math.Min(numAMover, If(FicherosOrigen Is Nothing, 0, FicherosOrigen.Rows.Count) - posInicial + 1)
+                        If numAMover < 1 Then MostrarMensajeEnLog("Posici&oacute;n inicial no v&aacute;lida.", LogTipoEntrada.Error)
                         Select Case OrigenActual
                             Case "bd" : MigrarDesdeBd(posInicial, numAMover, timeout)
                             Case "dir1" : MigrarDesdeDir1(posInicial, numAMover, timeout)
