@@ -270,15 +270,15 @@ Partial Public Class AspxMigradorFicheros
         select_ficheros.MoveFirst()
         If select_ficheros.DataTable.Rows.Count > 0 Then
             Dim bytesValue As String
-            Dim dt_ficheros_con_accesoDornetec_con_accesoDir2, dt_ficheros_sin_accesoDornetec_con_accesoLl As New DataTable
+            Dim dt_ficheros_con_accesoDornetec_con_accesoLl, dt_ficheros_sin_accesoDornetec_con_accesoLl As New DataTable
             Dim indice_con, indice_sin As Integer
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Posición")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Nombre")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Tamaño(B)")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Tabla")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Campo")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("CampoId")
-            dt_ficheros_con_accesoDornetec_con_accesoDir2.Columns.Add("Id")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Posición")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Nombre")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Tamaño(B)")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Tabla")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Campo")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("CampoId")
+            dt_ficheros_con_accesoDornetec_con_accesoLl.Columns.Add("Id")
             dt_ficheros_sin_accesoDornetec_con_accesoLl.Columns.Add("Posición")
             dt_ficheros_sin_accesoDornetec_con_accesoLl.Columns.Add("Nombre")
             dt_ficheros_sin_accesoDornetec_con_accesoLl.Columns.Add("Tamaño(B)")
@@ -290,7 +290,7 @@ Partial Public Class AspxMigradorFicheros
                 bytesValue = select_ficheros.Campo("Bytes").ToString
                 If cDatoProcesoArchivo_FileHandle_DORNETECLivelink.EsIdValido(bytesValue) Then
                     indice_con += 1
-                    dt_ficheros_con_accesoDornetec_con_accesoDir2.Rows.Add _
+                    dt_ficheros_con_accesoDornetec_con_accesoLl.Rows.Add _
                     ( _
                         indice_con, _
                         select_ficheros.Campo("Nombre").ToString, _
@@ -318,7 +318,7 @@ Partial Public Class AspxMigradorFicheros
                 select_ficheros.MoveNext()
             Loop
             _ficherosOrigen = dt_ficheros_sin_accesoDornetec_con_accesoLl
-            _ficherosDestino = dt_ficheros_con_accesoDornetec_con_accesoDir2
+            _ficherosDestino = dt_ficheros_con_accesoDornetec_con_accesoLl
         End If
         select_ficheros.Close()
         Return Nothing
