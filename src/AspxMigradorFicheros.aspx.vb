@@ -618,9 +618,9 @@ Partial Public Class AspxMigradorFicheros
                             Return _cargarFicherosEnDir2YLivelink(timeout)
                     End Select
                 Case Else
-                    Return "No se pueden cargar los datos actuales de los ficheros porque no se ha programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual.ToString & """."
+                    Return "No se pueden cargar los datos actuales de los ficheros porque no se ha programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual & """."
             End Select
-            Return "No se pueden cargar los datos actuales de los ficheros porque no se ha programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual.ToString & """ y la del destino es """ & DestinoActual.ToString & """."
+            Return "No se pueden cargar los datos actuales de los ficheros porque no se ha programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual & """ y la del destino es """ & DestinoActual & """."
         Catch ex As Exception
             Return ex.Message.Replace(ControlChars.CrLf, " ").TrimEnd("."c) & "."
         End Try
@@ -646,28 +646,28 @@ Partial Public Class AspxMigradorFicheros
                     accesoDestino = New cDatoProcesoArchivo_FileHandle_DORNETECLivelink _
                     ( _
                         _com, _
-                        CType(FicherosOrigen.Rows(i)("Tabla"), String), _
-                        CType(FicherosOrigen.Rows(i)("Campo") & "Datos", String), _
-                        CType("WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), String), _
-                        CType(FicherosOrigen.Rows(i)("CampoId"), String), _
-                        CType(FicherosOrigen.Rows(i)("Id"), String), _
-                        CType(FicherosOrigen.Rows(i)("Nombre"), String) _
+                        FicherosOrigen.Rows(i)("Tabla"), _
+                        FicherosOrigen.Rows(i)("Campo") & "Datos", _
+                        "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), _
+                        FicherosOrigen.Rows(i)("CampoId"), _
+                        FicherosOrigen.Rows(i)("Id"), _
+                        FicherosOrigen.Rows(i)("Nombre") _
                     )
                 Case "dir2"
                     accesoDestino = New cDatoProcesoArchivo_FileHandle_V2_ _
                     ( _
                         _com, _
-                        CType(FicherosOrigen.Rows(i)("Tabla"), String), _
-                        CType(FicherosOrigen.Rows(i)("Campo") & "Datos", String), _
-                        CType("WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), String), _
-                        CType(FicherosOrigen.Rows(i)("CampoId"), String), _
-                        CType(FicherosOrigen.Rows(i)("Id"), String), _
-                        CType(FicherosOrigen.Rows(i)("Nombre"), String) _
+                        FicherosOrigen.Rows(i)("Tabla"), _
+                        FicherosOrigen.Rows(i)("Campo") & "Datos", _
+                        "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), _
+                        FicherosOrigen.Rows(i)("CampoId"), _
+                        FicherosOrigen.Rows(i)("Id"), _
+                        FicherosOrigen.Rows(i)("Nombre") _
                     )
                 Case Else
                     ' Throwing here stops the whole range. Rows handled earlier in the loop stay
                     ' migrated.
-                    Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual.ToString & """ y la del destino es """ & DestinoActual.ToString & """.")
+                    Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual & """ y la del destino es """ & DestinoActual & """.")
             End Select
             ' The read targets the same table, data column and WHERE clause given to the
             ' destination object. The column name is the catalog field plus "DATOS", as in the
@@ -713,15 +713,15 @@ Partial Public Class AspxMigradorFicheros
                             accesoDestino = New cDatoProcesoArchivo_FileHandle_DORNETECLivelink _
                             ( _
                                 _com, _
-                                CType(FicherosOrigen.Rows(i)("Tabla"), String), _
-                                CType(FicherosOrigen.Rows(i)("Campo") & "Datos", String), _
-                                CType("WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), String), _
-                                CType(FicherosOrigen.Rows(i)("CampoId"), String), _
-                                CType(FicherosOrigen.Rows(i)("Id"), String), _
-                                CType(FicherosOrigen.Rows(i)("Nombre"), String) _
+                                FicherosOrigen.Rows(i)("Tabla"), _
+                                FicherosOrigen.Rows(i)("Campo") & "Datos", _
+                                "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), _
+                                FicherosOrigen.Rows(i)("CampoId"), _
+                                FicherosOrigen.Rows(i)("Id"), _
+                                FicherosOrigen.Rows(i)("Nombre") _
                             )
                         Case Else
-                            Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual.ToString & """ y la del destino es """ & DestinoActual.ToString & """.")
+                            Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual & """ y la del destino es """ & DestinoActual & """.")
                     End Select
                     ' The file name is derived from the row, not stored. Rows from ARCHIVO use
                     ' "TRAM_Archivo_" plus the Id. Catalog rows use Tabla-Campo-CampoId-Id, e.g.
@@ -768,20 +768,20 @@ Partial Public Class AspxMigradorFicheros
                         accesoDestino = New cDatoProcesoArchivo_FileHandle_DORNETECLivelink _
                         ( _
                             _com, _
-                            CType(FicherosOrigen.Rows(i)("Tabla"), String), _
-                            CType(FicherosOrigen.Rows(i)("Campo") & "Datos", String), _
-                            CType("WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), String), _
-                            CType(FicherosOrigen.Rows(i)("CampoId"), String), _
-                            CType(FicherosOrigen.Rows(i)("Id"), String), _
-                            CType(FicherosOrigen.Rows(i)("Nombre"), String) _
+                            FicherosOrigen.Rows(i)("Tabla"), _
+                            FicherosOrigen.Rows(i)("Campo") & "Datos", _
+                            "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), _
+                            FicherosOrigen.Rows(i)("CampoId"), _
+                            FicherosOrigen.Rows(i)("Id"), _
+                            FicherosOrigen.Rows(i)("Nombre") _
                         )
                     Case Else
-                        Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual.ToString & """ y la del destino es """ & DestinoActual.ToString & """.")
+                        Throw New Exception("No se puede mover porque no ha sido programado cómo se debe hacer cuando la clave del origen es """ & OrigenActual & """ y la del destino es """ & DestinoActual & """.")
                 End Select
                 ' Reads the stored reference text from the row's data column, cut to its first 787
                 ' bytes. The result or error message comes back through _cadena, so after this
                 ' loop _cadena no longer holds the load status.
-                If _intentarObtenerBinarioEnBd(CType(FicherosOrigen.Rows(i)("Tabla"), String), FicherosOrigen.Rows(i)("Campo") & "Datos", "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), 787, timeout, _cadena) Then
+                If _intentarObtenerBinarioEnBd(FicherosOrigen.Rows(i)("Tabla"), FicherosOrigen.Rows(i)("Campo") & "Datos", "WHERE " & FicherosOrigen.Rows(i)("CampoId") & "=" & FicherosOrigen.Rows(i)("Id"), 787, timeout, _cadena) Then
                     ' The reference must hold at least three '|'-separated fields. Field 1 is the
                     ' folder relative to rutaBase and field 2 the file name. For example,
                     ' "x|sub\carpeta|doc.pdf" gives rutaBase & "sub\carpeta\doc.pdf". With fewer
