@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 1 and 2: opening the page and listing the files of each pair.
+''' Opening the page and listing the files of each pair.
 ''' </summary>
 Public Class ListadoTests
 

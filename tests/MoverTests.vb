@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 3 to 6: the moves from the Migrar button, what they leave in the rows, the folders and the
+''' The moves from the Migrar button, what they leave in the rows, the folders and the
 ''' Livelink stand-in, and the log.
 ''' </summary>
 Public Class MoverTests
