@@ -694,7 +694,7 @@ Partial Public Class AspxMigradorFicheros
     End Sub
 
     Public Sub MigrarDesdeDir1(ByVal posInicial As Int32, ByVal numAMover As Int32, Optional ByVal timeout As Int32 = -1)
-        Dim rutaAbsoluta, rutaOrigen, subcadena As String
+        Dim rutaAbsoluta, rutaOrigen, nombreFichero As String
         Dim accesoDestino As cDatoProcesoArchivo_FileHandle_DORNETECLivelink
         rutaAbsoluta = _com.GetOpcionValue("CONFIG_FILE_STORAGE_RUTA")
         ' Ensures a single trailing backslash so file names can be appended directly. "D:\almacen"
@@ -727,24 +727,24 @@ Partial Public Class AspxMigradorFicheros
                     ' "TRAM_Archivo_" plus the Id. Catalog rows use Tabla-Campo-CampoId-Id, e.g.
                     ' "EXPEDIENTE-ANEXO-IDEXP-42". The table comparison ignores case.
                     If FicherosOrigen.Rows(i)("Tabla").ToString.ToLower = "archivo" Then
-                        subcadena = "TRAM_Archivo_" & FicherosOrigen.Rows(i)("Id")
+                        nombreFichero = "TRAM_Archivo_" & FicherosOrigen.Rows(i)("Id")
                     Else
-                        subcadena = FicherosOrigen.Rows(i)("Tabla") & "-" & FicherosOrigen.Rows(i)("Campo") & "-" & FicherosOrigen.Rows(i)("CampoId") & "-" & FicherosOrigen.Rows(i)("Id")
+                        nombreFichero = FicherosOrigen.Rows(i)("Tabla") & "-" & FicherosOrigen.Rows(i)("Campo") & "-" & FicherosOrigen.Rows(i)("CampoId") & "-" & FicherosOrigen.Rows(i)("Id")
                     End If
-                    If File.Exists(rutaOrigen & subcadena) Then
+                    If File.Exists(rutaOrigen & nombreFichero) Then
                         Try
-                            accesoDestino.SubirFichero(File.ReadAllBytes(rutaOrigen & subcadena), String.Empty, String.Empty, "")
+                            accesoDestino.SubirFichero(File.ReadAllBytes(rutaOrigen & nombreFichero), String.Empty, String.Empty, "")
                             ' The delete runs only after SubirFichero returned without throwing,
                             ' so a failed upload leaves the source file in place. If the delete
                             ' itself fails after a successful upload, the row is logged as an
                             ' error even though the upload happened.
-                            If Not chkMantenerOrigen.Checked Then File.Delete(rutaOrigen & subcadena)
+                            If Not chkMantenerOrigen.Checked Then File.Delete(rutaOrigen & nombreFichero)
                             MostrarMensajeEnLog(String.Concat("<strong>Pos. ", (i + 1).ToString, ":</strong> OK."), LogTipoEntrada.Exito)
                         Catch ex As Exception
                             MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> {1}.", i + 1, ex.Message.Replace(ControlChars.CrLf, " ").TrimEnd("."c)), LogTipoEntrada.Error)
                         End Try
                     Else
-                        MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> No se encontró el fichero de origen. Ruta: ""{1}{2}"".", i + 1, rutaOrigen, subcadena), LogTipoEntrada.Error)
+                        MostrarMensajeEnLog(String.Format("<strong>Pos. {0}:</strong> No se encontró el fichero de origen. Ruta: ""{1}{2}"".", i + 1, rutaOrigen, nombreFichero), LogTipoEntrada.Error)
                     End If
                 Next
             Else
