@@ -572,12 +572,12 @@ Partial Public Class AspxMigradorFicheros
             s.Append(tabla)
             s.Append(" ")
             s.Append(clausulaWhere)
-            Dim regPaq As New cSelect_(_com.BaseDatos, s.ToString, timeout)
-            If regPaq.EOF Then
+            Dim select_binario As New cSelect_(_com.BaseDatos, s.ToString, timeout)
+            If select_binario.EOF Then
                 resultado = "No se encontró en la BD la referencia solicitada."
                 Return False
             Else
-                resultado = regPaq.Campo(0).ToString
+                resultado = select_binario.Campo(0).ToString
                 Return True
             End If
         Catch ex As Exception
