@@ -427,14 +427,13 @@ Partial Public Class AspxMigradorFicheros
         Else
             consulta.AppendLine("WHERE ISNULL(NOMBRE, '') <> ''")
         End If
-        Dim campo, campoDatos, campoId, nombreFichero, tablaAnexa, tablaOriginal, tablaUsada, tipoTabla As String
+        Dim campo, campoDatos, campoId, tablaAnexa, tablaOriginal, tablaUsada, tipoTabla As String
         Do While Not s_catalogo.EOF
             campo = s_catalogo.Campo("Campo").ToString
             campoDatos = s_catalogo.Campo("CampoDatos").ToString
             tablaAnexa = s_catalogo.Campo("TablaAnexa").ToString
             tablaOriginal = s_catalogo.Campo("TablaOriginal").ToString
             campoId = s_catalogo.Campo("CampoId").ToString
-            nombreFichero = s_catalogo.Campo("Nombre").ToString
             ' A missing TablaOriginal falls back to TablaAnexa.
             tablaUsada = IIf(cUtilCadena.IsNull(tablaOriginal) = True, tablaAnexa, tablaOriginal)
             tipoTabla = String.Empty
